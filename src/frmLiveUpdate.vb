@@ -107,7 +107,7 @@ Public Class frmLiveUpdate
             If MsgBox("No new update is available at this time.  Resinstall current version?", MsgBoxStyle.YesNo, "Live Update") = MsgBoxResult.No Then Exit Sub
         End If
         If MessageBox.Show("Close Virtual Desk Application Before Press OK.", "Virtual Desk", MessageBoxButtons.OK) = DialogResult.OK Then
-            If getProcess("VirtualDesk.exe") = True Then
+            If getProcess("VirtualDesk") = True Then
                 MessageBox.Show("Close Virtual Desk Application. Before Press OK", "Virtual Desk", MessageBoxButtons.OK)
                 Exit Sub
             End If

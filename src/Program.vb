@@ -1,0 +1,5 @@
+Public Module Program
+    Sub Main()
+        Application.Run(New frmLiveUpdate)
+    End Sub
+End Module
