@@ -66,11 +66,11 @@ Module LiveUpdateRun
                     End Sub
                 oTimer.Start()
                 CYDADEX.Program.Main()
-                oTimer.Dispose()
+                oTimer.Dispose() ' Mono's timers outlive their thread: this one must not answer the next run's boxes.
             End Sub)
         oThread.SetApartmentState(ApartmentState.STA)
         oThread.Start()
-        Assert.True(oThread.Join(60000), "the program did not end; boxes shown: " & String.Join(" | ", oShown))
+        Assert.True(oThread.Join(30000), "the program did not end; boxes shown: " & String.Join(" | ", oShown))
         Return oShown
     End Function
 
