@@ -62,10 +62,7 @@ Public Class InstallTests
 
     <Fact>
     Public Sub ARunningVirtualDeskIsClosedAndNothingInstalled()
-        Dim sVirtualDesk As String = Path.Combine(NewFolderPath(), "VirtualDesk")
-        Directory.CreateDirectory(Path.GetDirectoryName(sVirtualDesk))
-        File.Copy("/bin/sleep", sVirtualDesk)
-        Using oRunning As Process = Process.Start(sVirtualDesk, "60"), oServer As New UpdateServer(Package())
+        Using oRunning As Process = StartProcessNamed("VirtualDesk"), oServer As New UpdateServer(Package())
             SetSettings(oServer.Url, _sInstallPath, "0")
             Assert.Equal(_oQuestions.Concat({"Virtual Desk: Close Virtual Desk Application. Before Press OK"}), Run(True, "Yes", "OK", "OK"))
             Assert.True(oRunning.WaitForExit(10000))

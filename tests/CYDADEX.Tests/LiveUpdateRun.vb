@@ -80,6 +80,15 @@ Module LiveUpdateRun
         Return Path.Combine(Path.GetTempPath(), "cydadex-" & Guid.NewGuid().ToString("N"))
     End Function
 
+    ' Starts a process under the name given: a copy of sleep, for a minute.
+    Public Function StartProcessNamed(ByVal sName As String) As Process
+        Dim sFile As String = Path.Combine(NewFolderPath(), sName)
+        Directory.CreateDirectory(Path.GetDirectoryName(sFile))
+        File.Copy("/bin/sleep", sFile)
+        StartProcessNamed = Process.Start(sFile, "60")
+        Thread.Sleep(500) ' until it runs under its own name
+    End Function
+
     ' A zip of the Virtual Desk stand-in and a text file under each name given.
     Public Function Package(ByVal ParamArray sNames() As String) As Byte()
         Using oMemory As New MemoryStream()
