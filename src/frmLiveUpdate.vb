@@ -185,6 +185,8 @@ Public Class frmLiveUpdate
         Catch ex As Exception
             MsgBox(ex.Message)
             Err.Clear()
+            Application.Exit()
+            Exit Sub
         End Try
 
         WriteRegistry()
@@ -254,6 +256,7 @@ Public Class frmLiveUpdate
                 MakeFolders(z.Name, sInstallPath)
 
                 Dim iLen As Long = MakeFile(MyStream, sTempFilePath)
+                MyStream.Close()
 
                 If _iContentLength > ProgressBar1.Value + iLen Then
                     ProgressBar1.Value += iLen
@@ -333,9 +336,9 @@ Public Class frmLiveUpdate
                 _oStream.Close()
                 _oFile.Close()
                 _oWebClient.Dispose()
-                ProgressBar1.Value = 0
+                Invoke(New BarInvoker(AddressOf DisplayBar), New Object() {0})
 
-                ContinueInstall()
+                Invoke(New MethodInvoker(AddressOf ContinueInstall))
                 Return
             End If
 
@@ -361,7 +364,7 @@ Public Class frmLiveUpdate
             Dim Key() As Byte
             Dim IV() As Byte
 
-            Key = New UnicodeEncoding().GetBytes(sPassword.PadRight(8, "*"))
+            Key = New UnicodeEncoding().GetBytes(sPassword.PadRight(8, "*").Substring(0, 8))
             IV = Key
 
             Dim fsInput As New FileStream(sOldFilePath, FileMode.Open)

@@ -40,6 +40,15 @@ Public Class InstallTests
     End Sub
 
     <Fact>
+    Public Sub APasswordOfMoreThanEightCharactersDecryptsWithItsFirstEight()
+        Using oServer As New UpdateServer(Encrypt(Package(), "vdesk-lo"))
+            SetSettings(oServer.Url, _sInstallPath, "1", "vdesk-longer")
+            Assert.Equal(_oQuestions, Run(False, _oAnswers))
+            AssertVirtualDeskInstalledAndStarted()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub InstallsAPackageThatIsNotEncryptedWhenEncryptedIsZero()
         Using oServer As New UpdateServer(Package())
             SetSettings(oServer.Url, _sInstallPath, "0")
@@ -58,6 +67,19 @@ Public Class InstallTests
         End Using
         Assert.False(File.Exists(Path.Combine(Path.GetTempPath(), sOutside)))
         Assert.Equal({"VirtualDesk.exe"}, Directory.GetFiles(_sInstallPath).Select(Function(f) Path.GetFileName(f)))
+    End Sub
+
+    <Fact>
+    Public Sub AFileThatCannotBeCopiedShowsTheErrorAndRecordsNoUpdate()
+        Directory.CreateDirectory(_sInstallPath)
+        Using oServer As New UpdateServer(Package()), oLocked As New FileStream(Path.Combine(_sInstallPath, "VirtualDesk.exe"), FileMode.Create, FileAccess.Write, FileShare.None)
+            SetSettings(oServer.Url, _sInstallPath, "0")
+            Dim oShown As List(Of String) = Run(False, "Yes", "OK", "OK")
+            Assert.Equal(_oQuestions, oShown.Take(2))
+            Assert.Equal(3, oShown.Count)
+            Assert.EndsWith(Path.Combine(_sInstallPath, "VirtualDesk.exe"), oShown(2))
+        End Using
+        Assert.Null(GetSetting("LastUpdateDate"))
     End Sub
 
     <Fact>

@@ -22,13 +22,13 @@ Module LiveUpdateRun
     End Sub
 
     ' Writes the settings that the Virtual Desk setup leaves; Nothing for sUrl leaves none at all.
-    Public Sub SetSettings(ByVal sUrl As String, ByVal sInstallPath As String, ByVal sEncrypted As String)
+    Public Sub SetSettings(ByVal sUrl As String, ByVal sInstallPath As String, ByVal sEncrypted As String, Optional ByVal sPasswordSetting As String = sPassword)
         Registry.LocalMachine.DeleteSubKeyTree(sRegKey, False)
         If sUrl Is Nothing Then Exit Sub
         Using oKey As RegistryKey = Registry.LocalMachine.CreateSubKey(sRegKey)
             oKey.SetValue("DownloadUrl", sUrl)
             oKey.SetValue("InstallPath", sInstallPath)
-            oKey.SetValue("Password", sPassword)
+            oKey.SetValue("Password", sPasswordSetting)
             oKey.SetValue("Encrypted", sEncrypted)
         End Using
     End Sub
@@ -40,8 +40,8 @@ Module LiveUpdateRun
     End Function
 
     ' Starts the program as Sub Main does and answers each message box, in turn, with the button
-    ' named; returns "caption: text" of every box shown. With bCloseAfter the form is closed once
-    ' the answers are used up and no box is open.
+    ' named; returns "caption: text" of every box shown, marked when shown off the form's thread.
+    ' With bCloseAfter the form is closed once the answers are used up and no box is open.
     Public Function Run(ByVal bCloseAfter As Boolean, ByVal ParamArray sAnswers() As String) As List(Of String)
         Dim oShown As New List(Of String)
         Dim oThread As New Thread(
@@ -54,7 +54,7 @@ Module LiveUpdateRun
                         For Each oBox As Form In oBoxes
                             oAnswered.Add(oBox)
                             Dim sText As String = oBox.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(oBox)
-                            oShown.Add(oBox.Text & ": " & sText)
+                            oShown.Add(oBox.Text & ": " & sText & If(oBox.InvokeRequired, " (off the form's thread)", ""))
                             Dim sAnswer As String = If(oShown.Count <= sAnswers.Length, sAnswers(oShown.Count - 1), "")
                             Dim oButtons = oBox.Controls.OfType(Of Button)()
                             Dim oButton As Button = If(oButtons.FirstOrDefault(Function(b) b.Text.Replace("&", "") = sAnswer), oButtons.First())
@@ -105,8 +105,8 @@ Module LiveUpdateRun
     End Function
 
     ' Encrypts as the update packages are: Rijndael with key and IV from the padded password.
-    Public Function Encrypt(ByVal oData() As Byte) As Byte()
-        Dim oKey() As Byte = New UnicodeEncoding().GetBytes(sPassword.PadRight(8, "*"c))
+    Public Function Encrypt(ByVal oData() As Byte, Optional ByVal sKeyPassword As String = sPassword) As Byte()
+        Dim oKey() As Byte = New UnicodeEncoding().GetBytes(sKeyPassword.PadRight(8, "*"c))
         Using oRijndael As New RijndaelManaged()
             Return oRijndael.CreateEncryptor(oKey, oKey).TransformFinalBlock(oData, 0, oData.Length)
         End Using
@@ -140,7 +140,10 @@ Public Class UpdateServer
                         Dim oResponse As HttpListenerResponse = _oListener.GetContext().Response
                         oResponse.ContentLength64 = oPackage.Length
                         oResponse.AddHeader("Last-Modified", LastModified.ToString("R"))
-                        oResponse.OutputStream.Write(oPackage, 0, oPackage.Length)
+                        ' In two parts, as a network delivers it: the program reads the rest as it comes.
+                        oResponse.OutputStream.Write(oPackage, 0, oPackage.Length \ 2)
+                        Thread.Sleep(200)
+                        oResponse.OutputStream.Write(oPackage, oPackage.Length \ 2, oPackage.Length - oPackage.Length \ 2)
                         oResponse.Close()
                     Catch ex As Exception
                     End Try
