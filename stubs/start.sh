@@ -12,7 +12,8 @@ mkdir "$run/www"
 # The package is encrypted as Live Update decrypts it: Rijndael (AES-128, CBC), key and IV the
 # UTF-16 bytes of the Password setting padded with '*' or cut to 8 characters.
 password=$(grep -A1 '"Password"' "$run/registry/LocalMachine/software/draronex/values.xml" | sed -n 's/.*>\(.*\)<.*/\1/p')
-key=$(printf '%-8.8s' "$password" | tr ' ' '*' | iconv -t UTF-16LE | xxd -p)
+padded="$password********"
+key=$(printf '%s' "${padded:0:8}" | iconv -t UTF-16LE | xxd -p)
 openssl enc -aes-128-cbc -K "$key" -iv "$key" -in "$run/update.zip" -out "$run/www/update.pkg"
 python3 -m http.server 8765 --bind 127.0.0.1 --directory "$run/www" >/dev/null 2>&1 &
 server=$!
