@@ -40,7 +40,7 @@ Public Class frmLiveUpdate
 #End Region
 
 
-    Public Function getProcess(ByRef strProcessToKill As String) As Boolean
+    Public Function KillProcess(ByRef strProcessToKill As String) As Boolean
         ' Dimension a variable to hold all running processes.
         Dim arrProcesses() As Diagnostics.Process
         ' And another to hold the index of an individual process.
@@ -107,7 +107,7 @@ Public Class frmLiveUpdate
             If MsgBox("No new update is available at this time.  Resinstall current version?", MsgBoxStyle.YesNo, "Live Update") = MsgBoxResult.No Then Exit Sub
         End If
         If MessageBox.Show("Close Virtual Desk Application Before Press OK.", "Virtual Desk", MessageBoxButtons.OK) = DialogResult.OK Then
-            If getProcess("VirtualDesk") = True Then
+            If KillProcess("VirtualDesk") = True Then
                 MessageBox.Show("Close Virtual Desk Application. Before Press OK", "Virtual Desk", MessageBoxButtons.OK)
                 Exit Sub
             End If
