@@ -352,7 +352,7 @@ Public Class frmLiveUpdate
             MsgBox(ex.Message)
         End Try
     End Sub
-    Private Delegate Sub BarInvoker(ByVal KbCount As Integer)
+    Private Delegate Sub BarInvoker(ByVal byteCount As Integer)
 
     Private Sub DisplayBar(ByVal byteCount As Integer)
         If ProgressBar1.Maximum > (byteCount \ 1024) Then ProgressBar1.Value = (byteCount \ 1024)
