@@ -344,8 +344,7 @@ Public Class frmLiveUpdate
 
             _iTotalBytes += bytesRead
             _oFile.Write(_DataBuffer, 0, bytesRead)
-            Dim ob As Object() = {_iTotalBytes}
-            Invoke(New BarInvoker(AddressOf DisplayBar), ob)
+            Invoke(New BarInvoker(AddressOf DisplayBar), New Object() {_iTotalBytes})
             _oStream.BeginRead(_DataBuffer, 0, 8192, New AsyncCallback(AddressOf AsynDownload), Nothing)
 
         Catch ex As Exception
