@@ -323,7 +323,7 @@ Public Class frmLiveUpdate
         _oWebClient = New WebClient()
         _oStream = _oWebClient.OpenRead(sUrl)
         _oFile = New FileStream(sFilePath, FileMode.Create)
-        _oStream.BeginRead(_DataBuffer, 0, 8192, New AsyncCallback(AddressOf AsynDownload), Nothing)
+        _oStream.BeginRead(_DataBuffer, 0, _DataBuffer.Length, New AsyncCallback(AddressOf AsynDownload), Nothing)
 
     End Sub
 
@@ -345,7 +345,7 @@ Public Class frmLiveUpdate
             _iTotalBytes += bytesRead
             _oFile.Write(_DataBuffer, 0, bytesRead)
             Invoke(New BarInvoker(AddressOf DisplayBar), New Object() {_iTotalBytes})
-            _oStream.BeginRead(_DataBuffer, 0, 8192, New AsyncCallback(AddressOf AsynDownload), Nothing)
+            _oStream.BeginRead(_DataBuffer, 0, _DataBuffer.Length, New AsyncCallback(AddressOf AsynDownload), Nothing)
 
         Catch ex As Exception
             MsgBox(ex.Message)
