@@ -163,14 +163,14 @@ Public Class frmLiveUpdate
             MoveFiles(_sInstallPath, Application.StartupPath)
             Label1.Text = "Deleteing temporary files..."
             Application.DoEvents()
-            Dim pna As New Diagnostics.ProcessStartInfo
-            pna.UseShellExecute = False
-            pna.FileName = Application.StartupPath & "\VirtualDesk.exe"
-            pna.WorkingDirectory = Application.StartupPath
-            pna.WindowStyle = Diagnostics.ProcessWindowStyle.Normal
-            Dim pro As New Diagnostics.Process
-            pro.StartInfo = pna
-            pro.Start()
+            Dim oStartInfo As New Diagnostics.ProcessStartInfo
+            oStartInfo.UseShellExecute = False
+            oStartInfo.FileName = Application.StartupPath & "\VirtualDesk.exe"
+            oStartInfo.WorkingDirectory = Application.StartupPath
+            oStartInfo.WindowStyle = Diagnostics.ProcessWindowStyle.Normal
+            Dim oProcess As New Diagnostics.Process
+            oProcess.StartInfo = oStartInfo
+            oProcess.Start()
 
             If Directory.Exists(sTempFolder) Then
                 Directory.Delete(sTempFolder, True)
